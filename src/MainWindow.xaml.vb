@@ -34,6 +34,7 @@ Public Class MainWindow
         ' The printer list must be filled first, because the job list walks lstPrinterList.
         GetPrinterList()
         GetPrintJobList()
+        AssignChangeFlagEvent()
         ' get the current hostName
         hostname = Dns.GetHostName
         ' get the host ip address object
@@ -294,8 +295,7 @@ Public Class MainWindow
                 txtNoOfPages.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(3)
                 txtLoggedInUser.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(4)
                 txtLoggedInHandler.Text = _sHandler
-                ' The status is appended, so the label accumulates text across selections.
-                lblErrorMsg.Content += CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(5)
+                lblErrorMsg.Content = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(5)
                 InvokeTimerToUpdatePageCount()
             End If
 

@@ -1,0 +1,61 @@
+-- SelneTra's own part of the practice database (SQL Server): the printstate table, which records
+-- each job as Printed or Cancelled, and the stored procedures that MainWindow calls.
+-- The matters (CODE, Name, DESCRIPTION) belong to the practice database itself.
+
+CREATE TABLE PrintState (
+    ID INT IDENTITY(1, 1) PRIMARY KEY,
+    CASECODE NVARCHAR(50) NOT NULL,
+    HANDLER NVARCHAR(50) NOT NULL,
+    JOBID NVARCHAR(20) NOT NULL,
+    FILENAME NVARCHAR(260) NOT NULL,
+    DEVICENAME NVARCHAR(260) NOT NULL,
+    NOOFPAGES INT NOT NULL,
+    LOGGEDINUSER NVARCHAR(100) NOT NULL,
+    [FUNCTION] NVARCHAR(20) NOT NULL,
+    STATUS NVARCHAR(20) NOT NULL,
+    SYSTEMIP NVARCHAR(50) NOT NULL
+);
+GO
+
+-- The parameters stay in this order: OLE DB binds them by position.
+CREATE PROCEDURE ky_NETCONInsertPrintJobDetails
+    @CASECODE NVARCHAR(50),
+    @HANDLER NVARCHAR(50),
+    @JOBID NVARCHAR(20),
+    @FILENAME NVARCHAR(260),
+    @DEVICENAME NVARCHAR(260),
+    @NOOFPAGES INT,
+    @LOGGEDINUSER NVARCHAR(100),
+    @FUNCTION NVARCHAR(20),
+    @STATUS NVARCHAR(20),
+    @SYSTEMIP NVARCHAR(50)
+AS
+BEGIN
+    SET NOCOUNT ON;
+    IF @FUNCTION = 'Insert'
+        INSERT INTO PrintState (CASECODE, HANDLER, JOBID, FILENAME, DEVICENAME, NOOFPAGES, LOGGEDINUSER, [FUNCTION], STATUS, SYSTEMIP)
+        VALUES (@CASECODE, @HANDLER, @JOBID, @FILENAME, @DEVICENAME, @NOOFPAGES, @LOGGEDINUSER, @FUNCTION, @STATUS, @SYSTEMIP);
+END
+GO
+
+-- @JOBNAME is the handler: the matter of that handler's most recent row.
+CREATE PROCEDURE ky_NETPGetMostRecentMatterHeader
+    @JOBNAME NVARCHAR(50)
+AS
+BEGIN
+    SET NOCOUNT ON;
+    SELECT CODE, Name, DESCRIPTION
+    FROM Matters
+    WHERE CODE = (SELECT TOP 1 CASECODE FROM PrintState WHERE HANDLER = @JOBNAME ORDER BY ID DESC);
+END
+GO
+
+-- @JOBNAME is the device name followed by the job id.
+CREATE PROCEDURE ky_NETFetchCaseForPrintJob
+    @JOBNAME NVARCHAR(280)
+AS
+BEGIN
+    SET NOCOUNT ON;
+    SELECT * FROM PrintState WHERE DEVICENAME + JOBID = @JOBNAME;
+END
+GO
