@@ -39,8 +39,8 @@ Public Class MainWindow
         hostname = Dns.GetHostName
         ' get the host ip address object
         ip = Dns.GetHostEntry(hostname)
-        ' Needs at least two addresses for this host, otherwise the constructor throws.
-        txtSystemIP.Text = ip.AddressList(1).ToString()
+        ' The host's first IPv4 address, or empty when it has none.
+        txtSystemIP.Text = If(ip.AddressList.FirstOrDefault(Function(a) a.AddressFamily = Sockets.AddressFamily.InterNetwork)?.ToString(), String.Empty)
         ''get recent case from the database 
         GetCurrentCase()
     End Sub
@@ -88,12 +88,12 @@ Public Class MainWindow
             Dim pQueue As ManagementObjectCollection = searcher.Get()
 
             For Each printjob As ManagementObject In pQueue
-                ' Each record is Name, Document, TotalPages, owner and Status joined by commas.
-                ' Name already holds the printer and job id separated by a comma, so a split gives
-                ' 0 printer, 1 job id, 2 document, 3 pages, 4 owner, 5 status. A comma inside a
-                ' document name shifts every later index.
-                Dim jobName As String = printjob.Properties("Name").Value.ToString() + "," + printjob.Properties("Document").Value.ToString() + "," + printjob.Properties("TotalPages").Value.ToString() + "," + printjob.Properties("owner").Value.ToString() + "," + printjob.Properties("Status").Value.ToString()
-                Dim separator = New Char() {Convert.ToChar(",")}
+                ' Each record is Name, Document, TotalPages, owner and Status joined by NullChar,
+                ' which no Windows string holds, so a comma in a document name stays in its field.
+                ' Name's comma between the printer and the job id becomes NullChar too, so a split
+                ' gives 0 printer, 1 job id, 2 document, 3 pages, 4 owner, 5 status.
+                Dim jobName As String = printjob.Properties("Name").Value.ToString().Replace(",", ControlChars.NullChar) + ControlChars.NullChar + printjob.Properties("Document").Value.ToString() + ControlChars.NullChar + printjob.Properties("TotalPages").Value.ToString() + ControlChars.NullChar + printjob.Properties("owner").Value.ToString() + ControlChars.NullChar + printjob.Properties("Status").Value.ToString()
+                Dim separator = New Char() {ControlChars.NullChar}
                 Dim result = jobName.Split(separator)
                 Dim name As String = result(0)
                 If String.Compare(name, printerName, True) = 0 Then
@@ -113,13 +113,12 @@ Public Class MainWindow
         Try
             ' {1} is the job id and {0} the escaped user name.
             Dim query As String = String.Format("SELECT * FROM Win32_PrintJob Where JobId={1} and owner like '{0}'", System.Environment.UserName.ToString().Replace("\", "\\").Replace("'", "\'"), JobId)
-            Dim searcher As New ManagementObjectSearcher(query)
-            Dim pQueue As ManagementObjectCollection = searcher.Get()
-
-            For Each printjob As ManagementObject In pQueue
-                ' Stays 0 when no job with this id is left in the queue.
-                objReturn = printjob.Properties("PagesPrinted").Value.ToString()
-            Next
+            Using searcher As New ManagementObjectSearcher(query), pQueue As ManagementObjectCollection = searcher.Get()
+                For Each printjob As ManagementObject In pQueue
+                    ' Stays 0 when no job with this id is left in the queue.
+                    objReturn = printjob.Properties("PagesPrinted").Value.ToString()
+                Next
+            End Using
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try
@@ -141,7 +140,7 @@ Public Class MainWindow
                 If printerJobs.Count > 0 Then
                     For Each strJob As String In printerJobs
                         Dim item As New Item()
-                        item.strText = strJob.Split(New Char() {","c})(2)
+                        item.strText = strJob.Split(New Char() {ControlChars.NullChar})(2)
                         item.strValue = strJob.ToString
                         lstJobList.Items.Add(item)
                     Next
@@ -289,13 +288,15 @@ Public Class MainWindow
         Dim dtJob As New DataTable
         Try
             If lstJobList.SelectedItem IsNot Nothing Then
-                txtDeviceName.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(0)
-                txtJobID.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(1)
-                txtFileName.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(2)
-                txtNoOfPages.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(3)
-                txtLoggedInUser.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(4)
+                txtDeviceName.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(0)
+                txtJobID.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(1)
+                txtFileName.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(2)
+                txtNoOfPages.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(3)
+                txtLoggedInUser.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(4)
                 txtLoggedInHandler.Text = _sHandler
-                lblErrorMsg.Content = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {","c})(5)
+                lblErrorMsg.Content = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(5)
+                ' The status is kept so each tick shows it with the current page count.
+                lblErrorMsg.Tag = lblErrorMsg.Content
                 InvokeTimerToUpdatePageCount()
             End If
 
@@ -320,7 +321,7 @@ Public Class MainWindow
     End Sub
     Private Sub timer_Tick(sender As Object, e As EventArgs)
         Dim pages As Integer = CInt(GetJobPagesPrintedById(CInt(txtJobID.Text)))
-        lblErrorMsg.Content += pages.ToString()
+        lblErrorMsg.Content = lblErrorMsg.Tag & pages.ToString()
         ' The buttons are enabled and polling stops only while fewer pages have printed than the
         ' total. For example, with 5 pages total and 0 printed, the buttons are enabled. With 5 of
         ' 5 printed they stay disabled and the timer keeps running; once the job leaves the queue
@@ -347,6 +348,8 @@ Public Class MainWindow
     End Sub
 
     Private Sub AddPrintJobDetails(ByVal Status As String)
+        ' With no job selected there is nothing to record, and the page count below would not parse.
+        If txtNoOfPages.Text = String.Empty Then Exit Sub
         ' OLE DB binds stored procedure parameters by position, not by name, so these ten must
         ' stay in the procedure's declared order.
         Dim oParams(9) As OleDb.OleDbParameter
@@ -355,8 +358,6 @@ Public Class MainWindow
         oParams(2) = New OleDb.OleDbParameter("@JOBID", txtJobID.Text.Trim)
         oParams(3) = New OleDb.OleDbParameter("@FILENAME", txtFileName.Text.Trim)
         oParams(4) = New OleDb.OleDbParameter("@DEVICENAME", txtDeviceName.Text.Trim)
-        ' Throws when txtNoOfPages is empty or not a number, for example when no job has been
-        ' selected; nothing here catches it.
         oParams(5) = New OleDb.OleDbParameter("@NOOFPAGES", Convert.ToInt32(txtNoOfPages.Text.ToString()))
         oParams(6) = New OleDb.OleDbParameter("@LOGGEDINUSER", txtLoggedInUser.Text.Trim)
         oParams(7) = New OleDb.OleDbParameter("@FUNCTION", "Insert")
