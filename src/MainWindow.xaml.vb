@@ -83,7 +83,7 @@ Public Class MainWindow
         Try
             ' WQL string literals need backslash and quote escaped. LIKE without wildcards matches
             ' only this user's jobs.
-            Dim query As String = String.Format("SELECT * FROM Win32_PrintJob Where owner like '{0}'", System.Environment.UserName.ToString().Replace("\", "\\").Replace("'", "\'"))
+            Dim query As String = String.Format("SELECT * FROM Win32_PrintJob Where owner like '{0}'", System.Environment.UserName.Replace("\", "\\").Replace("'", "\'"))
             Dim searcher As New ManagementObjectSearcher(query)
             Dim pQueue As ManagementObjectCollection = searcher.Get()
 
@@ -108,11 +108,11 @@ Public Class MainWindow
         Return objReturn
     End Function
 
-    Public Function GetJobPagesPrintedById(JobId As Integer)
+    Public Function GetJobPagesPrintedById(JobId As Integer) As Integer
         Dim objReturn As Integer = 0
         Try
             ' {1} is the job id and {0} the escaped user name.
-            Dim query As String = String.Format("SELECT * FROM Win32_PrintJob Where JobId={1} and owner like '{0}'", System.Environment.UserName.ToString().Replace("\", "\\").Replace("'", "\'"), JobId)
+            Dim query As String = String.Format("SELECT * FROM Win32_PrintJob Where JobId={1} and owner like '{0}'", System.Environment.UserName.Replace("\", "\\").Replace("'", "\'"), JobId)
             Using searcher As New ManagementObjectSearcher(query), pQueue As ManagementObjectCollection = searcher.Get()
                 For Each printjob As ManagementObject In pQueue
                     ' Stays 0 when no job with this id is left in the queue.
@@ -141,7 +141,7 @@ Public Class MainWindow
                     For Each strJob As String In printerJobs
                         Dim item As New Item()
                         item.strText = strJob.Split(New Char() {ControlChars.NullChar})(2)
-                        item.strValue = strJob.ToString
+                        item.strValue = strJob
                         lstJobList.Items.Add(item)
                     Next
                     lstJobList.Items.Refresh()
@@ -153,7 +153,7 @@ Public Class MainWindow
             End If
 
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -181,7 +181,7 @@ Public Class MainWindow
 
         For Each printjob As ManagementObject In pQueue
             Dim jobName As String = printjob.Properties("Name").Value.ToString()
-            Dim separator = New Char() {Convert.ToChar(",")}
+            Dim separator = New Char() {","c}
             Dim result1 = jobName.Split(separator)
             Dim name As String = result1(0)
             ' The id is the second comma part of Name.
@@ -205,7 +205,7 @@ Public Class MainWindow
 
         For Each printjob As ManagementObject In pQueue
             Dim jobName As String = printjob.Properties("Name").Value.ToString()
-            Dim separator = New Char() {Convert.ToChar(",")}
+            Dim separator = New Char() {","c}
             Dim result1 = jobName.Split(separator)
             Dim name As String = result1(0)
             Dim id As Integer = Convert.ToInt32(result1(1))
@@ -229,7 +229,7 @@ Public Class MainWindow
 
         For Each printjob As ManagementObject In pQueue
             Dim jobName As String = printjob.Properties("Name").Value.ToString()
-            Dim separator = New Char() {Convert.ToChar(",")}
+            Dim separator = New Char() {","c}
             Dim result1 = jobName.Split(separator)
             Dim name As String = result1(0)
             Dim id As Integer = Convert.ToInt32(result1(1))
@@ -285,23 +285,22 @@ Public Class MainWindow
     End Sub
 
     Private Sub lstJobList_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        Dim dtJob As New DataTable
         Try
             If lstJobList.SelectedItem IsNot Nothing Then
-                txtDeviceName.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(0)
-                txtJobID.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(1)
-                txtFileName.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(2)
-                txtNoOfPages.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(3)
-                txtLoggedInUser.Text = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(4)
+                txtDeviceName.Text = CType(lstJobList.SelectedItem, Item).strValue.Split(New Char() {ControlChars.NullChar})(0)
+                txtJobID.Text = CType(lstJobList.SelectedItem, Item).strValue.Split(New Char() {ControlChars.NullChar})(1)
+                txtFileName.Text = CType(lstJobList.SelectedItem, Item).strValue.Split(New Char() {ControlChars.NullChar})(2)
+                txtNoOfPages.Text = CType(lstJobList.SelectedItem, Item).strValue.Split(New Char() {ControlChars.NullChar})(3)
+                txtLoggedInUser.Text = CType(lstJobList.SelectedItem, Item).strValue.Split(New Char() {ControlChars.NullChar})(4)
                 txtLoggedInHandler.Text = _sHandler
-                lblErrorMsg.Content = CType(lstJobList.SelectedItem, Item).strValue.ToString.Split(New Char() {ControlChars.NullChar})(5)
+                lblErrorMsg.Content = CType(lstJobList.SelectedItem, Item).strValue.Split(New Char() {ControlChars.NullChar})(5)
                 ' The status is kept so each tick shows it with the current page count.
                 lblErrorMsg.Tag = lblErrorMsg.Content
                 InvokeTimerToUpdatePageCount()
             End If
 
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -320,7 +319,7 @@ Public Class MainWindow
         End If
     End Sub
     Private Sub timer_Tick(sender As Object, e As EventArgs)
-        Dim pages As Integer = CInt(GetJobPagesPrintedById(CInt(txtJobID.Text)))
+        Dim pages As Integer = GetJobPagesPrintedById(CInt(txtJobID.Text))
         lblErrorMsg.Content = lblErrorMsg.Tag & pages.ToString()
         ' The buttons are enabled and polling stops only while fewer pages have printed than the
         ' total. For example, with 5 pages total and 0 printed, the buttons are enabled. With 5 of
@@ -329,7 +328,7 @@ Public Class MainWindow
         If (pages < Integer.Parse(txtNoOfPages.Text)) Then
             btnOk.IsEnabled = True
             btnCancel.IsEnabled = True
-            timer.[Stop]()
+            timer.Stop()
         Else
             ' The total is overwritten with the printed count, so a job reporting 7 of 5 is next
             ' compared against 7.
@@ -358,7 +357,7 @@ Public Class MainWindow
         oParams(2) = New OleDb.OleDbParameter("@JOBID", txtJobID.Text.Trim)
         oParams(3) = New OleDb.OleDbParameter("@FILENAME", txtFileName.Text.Trim)
         oParams(4) = New OleDb.OleDbParameter("@DEVICENAME", txtDeviceName.Text.Trim)
-        oParams(5) = New OleDb.OleDbParameter("@NOOFPAGES", Convert.ToInt32(txtNoOfPages.Text.ToString()))
+        oParams(5) = New OleDb.OleDbParameter("@NOOFPAGES", Convert.ToInt32(txtNoOfPages.Text))
         oParams(6) = New OleDb.OleDbParameter("@LOGGEDINUSER", txtLoggedInUser.Text.Trim)
         oParams(7) = New OleDb.OleDbParameter("@FUNCTION", "Insert")
         oParams(8) = New OleDb.OleDbParameter("@STATUS", Status)
@@ -371,7 +370,7 @@ Public Class MainWindow
         Dim oDt As New DataTable
         ' The device name and job id are joined without a separator; "Printer1" and "12" give
         ' "Printer112".
-        JobName = txtDeviceName.Text.ToString().Trim() + txtJobID.Text.ToString().Trim()
+        JobName = txtDeviceName.Text.Trim() + txtJobID.Text.Trim()
         Dim oParams(0) As OleDb.OleDbParameter
         oParams(0) = New OleDb.OleDbParameter("@JOBNAME", JobName)
         oDt = oKhData.FillDataTable("ky_NETFetchCaseForPrintJob", oParams)
@@ -402,7 +401,7 @@ Public Class MainWindow
                 End If
             End If
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString())
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
