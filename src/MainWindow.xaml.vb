@@ -48,9 +48,9 @@ Public Class MainWindow
 
     Private Sub AssignChangeFlagEvent()
         For Each printer As String In lstPrinterList.Items
-            Dim pgTest As New PrinterMonitorComponent()
-            pgTest.AddPrinter(printer)
-            AddHandler pgTest.PrinterInformationChanged, New PrinterMonitorComponent.PrinterEventHandler(AddressOf AddedPrinterJob)
+            Dim printerMonitor As New PrinterMonitorComponent()
+            printerMonitor.AddPrinter(printer)
+            AddHandler printerMonitor.PrinterInformationChanged, New PrinterMonitorComponent.PrinterEventHandler(AddressOf AddedPrinterJob)
         Next
     End Sub
 
@@ -92,12 +92,12 @@ Public Class MainWindow
                 ' which no Windows string holds, so a comma in a document name stays in its field.
                 ' Name's comma between the printer and the job id becomes NullChar too, so a split
                 ' gives 0 printer, 1 job id, 2 document, 3 pages, 4 owner, 5 status.
-                Dim jobName As String = printjob.Properties("Name").Value.ToString().Replace(",", ControlChars.NullChar) + ControlChars.NullChar + printjob.Properties("Document").Value.ToString() + ControlChars.NullChar + printjob.Properties("TotalPages").Value.ToString() + ControlChars.NullChar + printjob.Properties("owner").Value.ToString() + ControlChars.NullChar + printjob.Properties("Status").Value.ToString()
+                Dim jobRecord As String = printjob.Properties("Name").Value.ToString().Replace(",", ControlChars.NullChar) + ControlChars.NullChar + printjob.Properties("Document").Value.ToString() + ControlChars.NullChar + printjob.Properties("TotalPages").Value.ToString() + ControlChars.NullChar + printjob.Properties("owner").Value.ToString() + ControlChars.NullChar + printjob.Properties("Status").Value.ToString()
                 Dim separator = New Char() {ControlChars.NullChar}
-                Dim result = jobName.Split(separator)
-                Dim name As String = result(0)
+                Dim fields = jobRecord.Split(separator)
+                Dim name As String = fields(0)
                 If String.Compare(name, printerName, True) = 0 Then
-                    objReturn.Add(jobName)
+                    objReturn.Add(jobRecord)
                 End If
             Next
         Catch ex As Exception
@@ -126,17 +126,17 @@ Public Class MainWindow
     End Function
     ''Sub to get list of all the current jobs on the system
     Public Sub GetPrintJobList()
-        Dim newID As Integer = 0
-        Dim oldID As Integer = 0
+        Dim newCount As Integer = 0
+        Dim oldCount As Integer = 0
         ' The old count is kept so the last job is auto-selected only when the list grew. That
         ' selection fills the fields and starts the timer.
-        oldID = lstJobList.Items.Count
+        oldCount = lstJobList.Items.Count
         ' Clearing raises SelectionChanged with no selected item; the handler skips that case.
         lstJobList.UnselectAll()
         lstJobList.Items.Clear()
         Try
-            For Each SelectedPrinter As String In lstPrinterList.Items
-                Dim printerJobs As ArrayList = GetPrintJobsCollection(SelectedPrinter)
+            For Each printer As String In lstPrinterList.Items
+                Dim printerJobs As ArrayList = GetPrintJobsCollection(printer)
                 If printerJobs.Count > 0 Then
                     For Each strJob As String In printerJobs
                         Dim item As New Item()
@@ -147,8 +147,8 @@ Public Class MainWindow
                     lstJobList.Items.Refresh()
                 End If
             Next
-            newID = lstJobList.Items.Count
-            If newID > oldID Then
+            newCount = lstJobList.Items.Count
+            If newCount > oldCount Then
                 If lstJobList.Items.Count > 0 Then lstJobList.SelectedIndex = lstJobList.Items.Count - 1
             End If
 
@@ -182,10 +182,10 @@ Public Class MainWindow
         For Each printjob As ManagementObject In pQueue
             Dim jobName As String = printjob.Properties("Name").Value.ToString()
             Dim separator = New Char() {","c}
-            Dim result1 = jobName.Split(separator)
-            Dim name As String = result1(0)
+            Dim nameParts = jobName.Split(separator)
+            Dim name As String = nameParts(0)
             ' The id is the second comma part of Name.
-            Dim id As Integer = Convert.ToInt32(result1(1))
+            Dim id As Integer = Convert.ToInt32(nameParts(1))
             Dim docName As String = printjob.Properties("Document").Value.ToString()
             If String.Compare(name, printerName, True) = 0 AndAlso id = printJobID Then
                 printjob.InvokeMethod("Pause", Nothing)
@@ -206,9 +206,9 @@ Public Class MainWindow
         For Each printjob As ManagementObject In pQueue
             Dim jobName As String = printjob.Properties("Name").Value.ToString()
             Dim separator = New Char() {","c}
-            Dim result1 = jobName.Split(separator)
-            Dim name As String = result1(0)
-            Dim id As Integer = Convert.ToInt32(result1(1))
+            Dim nameParts = jobName.Split(separator)
+            Dim name As String = nameParts(0)
+            Dim id As Integer = Convert.ToInt32(nameParts(1))
             Dim docName As String = printjob.Properties("Document").Value.ToString()
             If String.Compare(name, printerName, True) = 0 AndAlso id = printJobID Then
                 printjob.Delete()
@@ -230,9 +230,9 @@ Public Class MainWindow
         For Each printjob As ManagementObject In pQueue
             Dim jobName As String = printjob.Properties("Name").Value.ToString()
             Dim separator = New Char() {","c}
-            Dim result1 = jobName.Split(separator)
-            Dim name As String = result1(0)
-            Dim id As Integer = Convert.ToInt32(result1(1))
+            Dim nameParts = jobName.Split(separator)
+            Dim name As String = nameParts(0)
+            Dim id As Integer = Convert.ToInt32(nameParts(1))
             Dim docName As String = printjob.Properties("Document").Value.ToString()
             If String.Compare(name, printerName, True) = 0 AndAlso id = printJobID Then
                 printjob.InvokeMethod("Resume", Nothing)
@@ -388,7 +388,7 @@ Public Class MainWindow
             Dim oParams(0) As OleDb.OleDbParameter
             ' Only the first returned row is used. A DBNull column fails the string assignment and
             ' is reported by the Catch.
-            oParams(0) = New OleDb.OleDbParameter("@JOBNAME", _sHandler)
+            oParams(0) = New OleDb.OleDbParameter("@HANDLER", _sHandler)
             oDt = oKhData.FillDataTable("ky_NETPGetMostRecentMatterHeader", oParams)
             If (oDt IsNot Nothing) Then
                 If (oDt.Rows.Count > 0) Then
@@ -413,7 +413,7 @@ Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The ListBox shows strText, the document name; strValue keeps the whole comma record for
+    ''' The ListBox shows strText, the document name; strValue keeps the whole record for
     ''' SelectionChanged.
     ''' </summary>
     Public Class Item

@@ -38,15 +38,15 @@ BEGIN
 END
 GO
 
--- @JOBNAME is the handler: the matter of that handler's most recent row.
+-- The matter of the handler's most recent row.
 CREATE PROCEDURE ky_NETPGetMostRecentMatterHeader
-    @JOBNAME NVARCHAR(50)
+    @HANDLER NVARCHAR(50)
 AS
 BEGIN
     SET NOCOUNT ON;
     SELECT CODE, Name, DESCRIPTION
     FROM Matters
-    WHERE CODE = (SELECT TOP 1 CASECODE FROM PrintState WHERE HANDLER = @JOBNAME ORDER BY ID DESC);
+    WHERE CODE = (SELECT TOP 1 CASECODE FROM PrintState WHERE HANDLER = @HANDLER ORDER BY ID DESC);
 END
 GO
 
