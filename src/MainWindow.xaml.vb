@@ -337,7 +337,7 @@ Public Class MainWindow
             btnCancel.IsEnabled = False
         End If
     End Sub
-    Private Sub ClearFiels()
+    Private Sub ClearFields()
         txtCase.Text = String.Empty
         txtDeviceName.Text = String.Empty
         txtFileName.Text = String.Empty
